@@ -37,8 +37,9 @@ Public Class DMPEntreDataManager
     End Function
 
     ''' <summary>
-    ''' Host, port, user name and password are required. If any of them is missing, no client is
-    ''' built and _client keeps whatever it held before, which is Nothing on first use. Page size,
+    ''' Host, port, user name and password are required. If any of them is missing, or the host is
+    ''' empty (no client can be built on it), no client is built and _client keeps whatever it
+    ''' held before, which is Nothing on first use. Page size,
     ''' retry count and retry offset fall back to the field defaults when absent.
     ''' </summary>
     Public Overrides Sub SetSettings(ht As Hashtable, dbConn As cDb)
@@ -47,7 +48,7 @@ Public Class DMPEntreDataManager
 
         Dim bErrorFound As Boolean = False
 
-        If ht.Contains("dmp_entre_host_address") Then
+        If ht("dmp_entre_host_address") <> "" Then
             _sHostAddress = ht("dmp_entre_host_address")
         Else
             bErrorFound = True
@@ -105,15 +106,15 @@ Public Class DMPEntreDataManager
             Dim iStatusCode As Integer = AsyncContext.Run(Function() _client.Login())
 
             Select Case iStatusCode
-                Case DMPEntreClient.HTTP_OK
+                Case DMPEntreClient.STATUS_CODE_OK
                     bSuccess = True
-                Case DMPEntreClient.HTTP_UNAUTHORIZED
+                Case DMPEntreClient.STATUS_CODE_UNAUTHORIZED
                     sErr = "Unauthorized. Check Username And Password"
-                Case DMPEntreClient.HTTP_NOT_FOUND
+                Case DMPEntreClient.STATUS_CODE_NOT_FOUND
                     sErr = "Not Found. Check Host Address And Port"
-                Case DMPEntreClient.HTTP_INTERNAL_ERROR
+                Case DMPEntreClient.STATUS_CODE_INTERNAL_SERVER_ERROR
                     sErr = "Internal Server Error"
-                Case DMPEntreClient.HTTP_BAD_REQUEST
+                Case DMPEntreClient.STATUS_CODE_BAD_REQUEST
                     sErr = "Missing Request Body"
                 Case Else
                     sErr = "Unknown Error"
@@ -602,7 +603,7 @@ Public Class DMPEntreDataManager
             ' Unrecognised codes (mapped to UNKNOWN_REQUEST_ERROR) and 401 end the request at
             ' once. Every other ClientException, such as 400, 404 or 500, is retried. Exceptions
             ' of other types are not caught here and reach the caller's handler.
-            If ex.StatusCode <> UNKNOWN_REQUEST_ERROR AndAlso ex.StatusCode <> DMPEntreClient.HTTP_UNAUTHORIZED Then
+            If ex.StatusCode <> UNKNOWN_REQUEST_ERROR AndAlso ex.StatusCode <> DMPEntreClient.STATUS_CODE_UNAUTHORIZED Then
                 Return RetryRequest(dClientRequest, sResourceName, bNextPage, iPageNumber, iRetryCount)
             Else
                 RaiseLoggedEvent(sPageDetails + " Request Failed", Logging.LOG_TYPE.EXCEPTION)
