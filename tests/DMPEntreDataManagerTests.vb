@@ -75,12 +75,12 @@ Public Class DMPEntreDataManagerTests
         htSettings("dmp_entre_retry_attempts") = 2
         htSettings("dmp_entre_retry_offset") = 10
         Dim log As New StringWriter
-        Dim console As TextWriter = System.Console.Out
-        System.Console.SetOut(log)
+        Dim stdout As TextWriter = Console.Out
+        Console.SetOut(log)
         Try
             Assert.False(Sync(htSettings))
         Finally
-            System.Console.SetOut(console)
+            Console.SetOut(stdout)
         End Try
         Assert.Contains("Request Failed After 2 Retries", log.ToString())
         Assert.Equal(sStored, File.ReadAllText(_sStoreFile))
