@@ -23,7 +23,6 @@ Public Class EntreServerFixture
         probe.Start()
         Port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        WriteData(Sample())
         Dim info As New ProcessStartInfo("mono", String.Join(" ", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EntreServer.exe"), Port, DataFile, "admin", "pass"))
         info.UseShellExecute = False
         info.RedirectStandardOutput = True

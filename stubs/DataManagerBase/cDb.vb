@@ -53,11 +53,13 @@ Namespace Telaeris.Utilities
         ''' </summary>
         Public Sub SaveRecords(sTable As String, lstRecords As List(Of BaseData))
             Dim jTable As JObject = GetTable(sTable)
+            Dim iNextId As Integer = jTable.Properties().Select(Function(p) CInt(p.Value("id"))).DefaultIfEmpty(0).Max() + 1
             For Each record As BaseData In lstRecords
                 Dim jStored As JToken = jTable(record.external_id)
                 Dim iId As Integer
                 If jStored Is Nothing Then
-                    iId = jTable.Properties().Select(Function(p) CInt(p.Value("id"))).DefaultIfEmpty(0).Max() + 1
+                    iId = iNextId
+                    iNextId += 1
                 Else
                     iId = jStored("id")
                 End If
