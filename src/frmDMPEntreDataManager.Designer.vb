@@ -28,7 +28,7 @@ Partial Class frmDMPEntreDataManager
         Me.btnOK = New System.Windows.Forms.Button()
         Me.btnTestConnect = New System.Windows.Forms.Button()
         Me.txtHostPort = New System.Windows.Forms.TextBox()
-        Me.lblInstanceName = New System.Windows.Forms.Label()
+        Me.lblHostPort = New System.Windows.Forms.Label()
         Me.txtPassword = New System.Windows.Forms.TextBox()
         Me.txtUserName = New System.Windows.Forms.TextBox()
         Me.txtHostAddress = New System.Windows.Forms.TextBox()
@@ -93,15 +93,15 @@ Partial Class frmDMPEntreDataManager
         Me.txtHostPort.Size = New System.Drawing.Size(321, 20)
         Me.txtHostPort.TabIndex = 76
         '
-        'lblInstanceName
+        'lblHostPort
         '
-        Me.lblInstanceName.AutoSize = True
-        Me.lblInstanceName.Location = New System.Drawing.Point(49, 52)
-        Me.lblInstanceName.Name = "lblInstanceName"
-        Me.lblInstanceName.Size = New System.Drawing.Size(57, 13)
-        Me.lblInstanceName.TabIndex = 77
-        Me.lblInstanceName.Text = "Host Port: "
-        Me.lblInstanceName.TextAlign = System.Drawing.ContentAlignment.MiddleRight
+        Me.lblHostPort.AutoSize = True
+        Me.lblHostPort.Location = New System.Drawing.Point(49, 52)
+        Me.lblHostPort.Name = "lblHostPort"
+        Me.lblHostPort.Size = New System.Drawing.Size(57, 13)
+        Me.lblHostPort.TabIndex = 77
+        Me.lblHostPort.Text = "Host Port: "
+        Me.lblHostPort.TextAlign = System.Drawing.ContentAlignment.MiddleRight
         '
         'txtPassword
         '
@@ -224,7 +224,7 @@ Partial Class frmDMPEntreDataManager
         Me.Controls.Add(Me.lblUsersPerQuery)
         Me.Controls.Add(Me.nudUsersPerQuery)
         Me.Controls.Add(Me.txtHostPort)
-        Me.Controls.Add(Me.lblInstanceName)
+        Me.Controls.Add(Me.lblHostPort)
         Me.Controls.Add(Me.txtPassword)
         Me.Controls.Add(Me.txtUserName)
         Me.Controls.Add(Me.txtHostAddress)
@@ -254,7 +254,7 @@ Partial Class frmDMPEntreDataManager
     Friend WithEvents btnOK As Button
     Friend WithEvents btnTestConnect As Button
     Private WithEvents txtHostPort As TextBox
-    Private WithEvents lblInstanceName As Label
+    Private WithEvents lblHostPort As Label
     Private WithEvents txtPassword As TextBox
     Private WithEvents txtUserName As TextBox
     Private WithEvents txtHostAddress As TextBox
