@@ -121,9 +121,9 @@ Public Class DMPEntreClient
 
     End Function
     ''' <summary>
-    ''' Matches the paged Get methods so a caller can walk any group page by page.
+    ''' Matches the paged Get methods so a caller can walk any resource page by page.
     ''' </summary>
-    Public Delegate Function GroupRequestDelegate(iPageNumber As Int32) As Task(Of JObject)
+    Public Delegate Function PageRequestDelegate(iPageNumber As Int32) As Task(Of JObject)
 
 #End Region
 

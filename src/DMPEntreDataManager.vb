@@ -577,7 +577,7 @@ Public Class DMPEntreDataManager
     ''' Fetches one page and retries as configured. Returns the page's records, or Nothing after a
     ''' logged failure. bNextPage is set to False once a short or empty page arrives.
     ''' </summary>
-    Private Function GetAndCheckApiData(dClientRequest As DMPEntreClient.GroupRequestDelegate, sResourceName As String, ByRef bNextPage As Boolean, Optional iPageNumber As Integer = 0, Optional iRetryCount As Integer = 0) As List(Of JToken)
+    Private Function GetAndCheckApiData(dClientRequest As DMPEntreClient.PageRequestDelegate, sResourceName As String, ByRef bNextPage As Boolean, Optional iPageNumber As Integer = 0, Optional iRetryCount As Integer = 0) As List(Of JToken)
 
         Dim sPageDetails As String = sResourceName + " Page " + iPageNumber.ToString + ": "
         Try
@@ -618,7 +618,7 @@ Public Class DMPEntreDataManager
     ''' at most 1 + _iRequestRetryCount requests. With the defaults of 3 retries and 1000 ms, a
     ''' failing page costs four requests and about 3 s of sleep.
     ''' </summary>
-    Private Function RetryRequest(dClientRequest As DMPEntreClient.GroupRequestDelegate, sResourceName As String, ByRef bNextPage As Boolean, iPageNumber As Integer, iRetryCount As Integer) As List(Of JToken)
+    Private Function RetryRequest(dClientRequest As DMPEntreClient.PageRequestDelegate, sResourceName As String, ByRef bNextPage As Boolean, iPageNumber As Integer, iRetryCount As Integer) As List(Of JToken)
         If iRetryCount < _iRequestRetryCount Then
             iRetryCount = iRetryCount + 1
             ' Thread.Sleep blocks the syncing thread for the whole offset.
