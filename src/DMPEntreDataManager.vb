@@ -587,7 +587,7 @@ Public Class DMPEntreDataManager
 
             Dim PageData As List(Of JToken) = jResponse("response").ToList
             If PageData Is Nothing Then
-                Throw New DMPEntreClient.ClientException(500)
+                Throw New DMPEntreClient.ClientException(DMPEntreClient.STATUS_CODE_INTERNAL_SERVER_ERROR)
             End If
 
             ' A page shorter than the page size is taken as the last one. With a size of 1000 and
@@ -827,25 +827,25 @@ Public Class DMPEntreDataManager
         Dim sErrorMessage As String = sResourceName + " Page " + iPageNumber.ToString + " Request Failed: "
         Select Case iResponseStatusCode
 
-            Case 401
+            Case DMPEntreClient.STATUS_CODE_UNAUTHORIZED
                 RaiseLoggedEvent(sErrorMessage + "Unauthorized. Check Username And Password", Logging.LOG_TYPE.EXCEPTION)
 
-            Case 404
+            Case DMPEntreClient.STATUS_CODE_NOT_FOUND
                 RaiseLoggedEvent(sErrorMessage + "Not Found. Check Host Address And Port", Logging.LOG_TYPE.EXCEPTION)
 
-            Case 500
+            Case DMPEntreClient.STATUS_CODE_INTERNAL_SERVER_ERROR
                 RaiseLoggedEvent(sErrorMessage + "Internal Server Error", Logging.LOG_TYPE.EXCEPTION)
 
-            Case 400
+            Case DMPEntreClient.STATUS_CODE_BAD_REQUEST
                 RaiseLoggedEvent(sErrorMessage + "Missing Request Body", Logging.LOG_TYPE.EXCEPTION)
 
-            Case 200
+            Case DMPEntreClient.STATUS_CODE_OK
                 Return
             Case Else
                 RaiseLoggedEvent(sErrorMessage + "Unknown Request Error", Logging.LOG_TYPE.EXCEPTION)
                 iResponseStatusCode = UNKNOWN_REQUEST_ERROR
         End Select
-        If iResponseStatusCode <> 200 Then
+        If iResponseStatusCode <> DMPEntreClient.STATUS_CODE_OK Then
             Throw New DMPEntreClient.ClientException(iResponseStatusCode)
         End If
 
