@@ -74,23 +74,19 @@ Public Class DMPEntreClient
 
     Public Async Function GetPersonnel(iPageNumber As Int32) As Task(Of JObject)
         ' pageSize comes from the constructor, e.g. 50 and page 2 give "pageSize=50&pageNumber=2".
-        Dim response = Await Request(BASE_ROUTE & "/v1/personnel?pageSize=" & _iPaginationSize & "&pageNumber=" & iPageNumber)
-        Return response
+        Return Await Request(BASE_ROUTE & "/v1/personnel?pageSize=" & _iPaginationSize & "&pageNumber=" & iPageNumber)
     End Function
 
     Public Async Function GetBadges(iPageNumber As Int32) As Task(Of JObject)
-        Dim response = Await Request(BASE_ROUTE & "/v1/badges?pageSize=" & _iPaginationSize & "&pageNumber=" & iPageNumber)
-        Return response
+        Return Await Request(BASE_ROUTE & "/v1/badges?pageSize=" & _iPaginationSize & "&pageNumber=" & iPageNumber)
     End Function
     Public Async Function GetBadgeFormats(iPageNumber As Int32) As Task(Of JObject)
-        Dim response = Await Request(BASE_ROUTE & "/v1/badges/badgeFormats")
-        Return response
+        Return Await Request(BASE_ROUTE & "/v1/badges/badgeFormats")
     End Function
 
 
     Public Async Function GetUserCodeProfiles(iPageNumber As Int32) As Task(Of JObject)
-        Dim response = Await Request(BASE_ROUTE & "/v1/profiles?pageSize=" & _iPaginationSize & "&pageNumber=" & iPageNumber)
-        Return response
+        Return Await Request(BASE_ROUTE & "/v1/profiles?pageSize=" & _iPaginationSize & "&pageNumber=" & iPageNumber)
     End Function
 
     Private Async Function Request(sRoute As String) As Task(Of JObject)

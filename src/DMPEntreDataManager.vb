@@ -436,7 +436,6 @@ Public Class DMPEntreDataManager
                     Dim jPictureData As JToken = jUserData("primaryIdPhoto")
 
                     If jPictureData IsNot Nothing AndAlso jPictureData.HasValues Then
-                        jPictureData = CType(jPictureData, JObject)
                         Dim uPictureData As PictureData = MapPictureData(jPictureData, uUserData)
                         If uPictureData IsNot Nothing Then
                             lstPhotos.Add(uPictureData)
@@ -681,14 +680,14 @@ Public Class DMPEntreDataManager
         End If
 
         ' Phone Number
-        Dim jPhoneNumberList As JArray = CType(info("phoneNumbers"), JArray)
+        Dim jPhoneNumberList As JArray = info("phoneNumbers")
         If jPhoneNumberList IsNot Nothing AndAlso jPhoneNumberList.Count > 0 Then
             ' Only the first phone number and the first email address are kept.
             user.telephone = jPhoneNumberList(0)("phoneNumber").ToString()
         End If
 
         ' Email
-        Dim jEmailInfo As JArray = CType(info("emailAddresses"), JArray)
+        Dim jEmailInfo As JArray = info("emailAddresses")
         If jEmailInfo IsNot Nothing AndAlso jEmailInfo.Count > 0 Then
             user.email = jEmailInfo(0)("emailAddress").ToString()
         End If
