@@ -26,7 +26,7 @@ Public Class DMPEntreDataManager
     Private _sPassword As String
     Private _iPaginationSize As Integer = 1000
     Private _iRequestRetryCount As Integer = 3
-    Private _iRequestRetryOffset As Integer = 1000  ' In miliseconds
+    Private _iRequestRetryOffset As Integer = 1000  ' In milliseconds
 
     Private _client As DMPEntreClient
 
@@ -247,8 +247,7 @@ Public Class DMPEntreDataManager
 
         Catch ex As Exception
             bSuccess = False
-            If ex.Message = "" Then
-            Else
+            If ex.Message <> "" Then
                 RaiseLoggedEvent("Failed to Update Groups: " + ex.Message, Logging.LOG_TYPE.EXCEPTION)
             End If
         Finally
@@ -374,8 +373,7 @@ Public Class DMPEntreDataManager
 
         Catch ex As Exception
             bSuccess = False
-            If ex.Message() = "" Then
-            Else
+            If ex.Message <> "" Then
                 RaiseLoggedEvent("Failed to Update Badges: " & ex.Message(), Logging.LOG_TYPE.EXCEPTION)
             End If
         Finally
@@ -458,8 +456,7 @@ Public Class DMPEntreDataManager
 
         Catch ex As Exception
             bSuccess = False
-            If ex.Message = "" Then
-            Else
+            If ex.Message <> "" Then
                 RaiseLoggedEvent("Failed to Update Users : " & ex.Message(), Logging.LOG_TYPE.EXCEPTION)
             End If
         Finally
@@ -855,7 +852,7 @@ Public Class DMPEntreDataManager
     ''' first, so an expired badge reports its expiration even when its status is Lost or Stolen.
     ''' Active and any unrecognised validity value count as valid.
     ''' </summary>
-    Private Function GetBadgeInvalidMessage(sBadgeValidity As String, sExpiration As String) As Object
+    Private Function GetBadgeInvalidMessage(sBadgeValidity As String, sExpiration As String) As String
         If sExpiration <> "" AndAlso NullToDate(sExpiration) < DateTime.Now Then
             Return "EXPIRATION DATE EXCEEDED: " & NullToDate(sExpiration)
         End If
